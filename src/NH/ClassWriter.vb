@@ -58,7 +58,31 @@ Namespace NH
       Next
     End Sub
 
+    ''' <summary>
+    ''' False, with a warning for each fault, when a class to be mapped has no primary key, or one
+    ''' of its entity or entity-list properties that is not a Composition refers to a class that is
+    ''' not among the classes.
+    ''' </summary>
     Public Function ValidateMappings(ByVal classes As EntityClassList) As Boolean Implements IAssemblyWriter.ValidateMappings
+      Dim isValid As Boolean = True
+      For Each cls As EntityClass In classes
+        If cls.TableMappingStrategy = EntityClass.MappingStrategy.Unmapped OrElse cls.IsEntityList Then Continue For
+        If cls.PrimaryKey Is Nothing Then
+          Trace.TraceWarning("{0} has no primary key.", cls.FullName)
+          isValid = False
+        End If
+        For Each prop As ClassProperty In cls.Properties
+          If Not (prop.Template.IsEntity Or prop.Template.IsEntityList) Then Continue For
+          If prop.Template.Attributes.Get(Of Domain.Attributes.EntityAttribute)().Relationship = Domain.Attributes.EntityAttribute.RelationshipType.Composition Then Continue For
+          Dim referredType As Type = prop.Template.PropertyType
+          If prop.Template.IsEntityList Then referredType = DirectCast(prop.Template.InnerClass, Domain.Templates.EntityListTemplate).InnerClass.EntityType
+          If classes.GetItem(referredType) Is Nothing Then
+            Trace.TraceWarning("{0} refers to {1}, which is not among the classes.", prop.Template.FullName, referredType.FullName)
+            isValid = False
+          End If
+        Next
+      Next
+      Return isValid
     End Function
 
   End Class

@@ -186,7 +186,8 @@ Namespace NH
             xmlWriter.WriteAttributeString("meta-type", GetType(String).Name)
 
             'id-type attribute
-            Me.writeTypeDef("id-type", xmlWriter)
+            Dim keyWriter As New PropertyWriter(DataBridge.Instance.EntityClasses.GetItem(m_propertyType).PrimaryKey)
+            keyWriter.writeTypeDef("id-type", xmlWriter)
 
             'Optimistic lock
             writeOptimisticLock(m_property, xmlWriter)

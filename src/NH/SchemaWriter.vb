@@ -37,7 +37,7 @@ Namespace NH
 
             Trace.TraceInformation("Generating schema...")
             'Export schema
-            schema.Execute(True, False, False, True)
+            schema.Execute(True, False, False)
         End Sub
 
         Private Function assemblyResolve_handler(ByVal sender As Object, ByVal args As System.ResolveEventArgs) As System.Reflection.Assembly
@@ -89,10 +89,10 @@ Namespace NH
                     dialect = GetType(NHibernate.Dialect.MySQLDialect)
                     driverClass = GetType(NHibernate.Driver.MySqlDataDriver)
                 Case TypeOf targetDatabase Is Oracle
-                    dialect = GetType(NHibernate.Dialect.OracleDialect)
+                    dialect = GetType(NHibernate.Dialect.Oracle8iDialect)
                     driverClass = GetType(NHibernate.Driver.OracleClientDriver)
                 Case TypeOf targetDatabase Is Oracle9i
-                    dialect = GetType(NHibernate.Dialect.Oracle9Dialect)
+                    dialect = GetType(NHibernate.Dialect.Oracle9iDialect)
                     driverClass = GetType(NHibernate.Driver.OracleClientDriver)
                 Case TypeOf targetDatabase Is PostgreSQL
                     dialect = GetType(NHibernate.Dialect.PostgreSQLDialect)
@@ -104,8 +104,8 @@ Namespace NH
                     dialect = GetType(NHibernate.Dialect.SQLiteDialect)
                     driverClass = GetType(NHibernate.Driver.SQLiteDriver)
                 Case TypeOf targetDatabase Is Sybase
-                    dialect = GetType(NHibernate.Dialect.SybaseDialect)
-                    driverClass = GetType(NHibernate.Driver.SybaseClientDriver)
+                    dialect = GetType(NHibernate.Dialect.SybaseASE15Dialect)
+                    driverClass = GetType(NHibernate.Driver.SybaseAseClientDriver)
                 Case Else
                     dialect = GetType(NHibernate.Dialect.GenericDialect)
                     driverClass = GetType(NHibernate.Driver.OdbcDriver)
