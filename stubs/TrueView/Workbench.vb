@@ -121,7 +121,7 @@ Namespace UI
             For Each box As Control In m_lists.Controls
                 Dim grid As DataGridView = DirectCast(box.Controls(0), DataGridView)
                 grid.DataSource = Nothing
-                grid.DataSource = DirectCast(grid.Tag, PropertyInfo).GetValue(m_entity, Nothing)
+                grid.DataSource = New BindingSource(DirectCast(grid.Tag, PropertyInfo).GetValue(m_entity, Nothing), "")
             Next
         End Sub
 
