@@ -186,8 +186,7 @@ Namespace NH
             xmlWriter.WriteAttributeString("meta-type", GetType(String).Name)
 
             'id-type attribute
-            Dim keyWriter As New PropertyWriter(DataBridge.Instance.EntityClasses.GetItem(m_propertyType).PrimaryKey)
-            keyWriter.writeTypeDef("id-type", xmlWriter)
+            Call New PropertyWriter(DataBridge.Instance.EntityClasses.GetItem(m_propertyType).PrimaryKey).writeTypeDef("id-type", xmlWriter)
 
             'Optimistic lock
             writeOptimisticLock(m_property, xmlWriter)
