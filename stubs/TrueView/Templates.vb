@@ -92,7 +92,7 @@ Namespace Domain.Templates
     Public Class PrimitiveTemplate
         Inherits AbstractClassTemplate
 
-        Public Sub New(ByVal primitiveType As Type)
+        Friend Sub New(ByVal primitiveType As Type)
             MyBase.New(primitiveType)
         End Sub
 
