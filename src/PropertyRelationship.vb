@@ -102,7 +102,7 @@ Public Class PropertyRelationship
                 'between the PropertyRelationship and this relationship
                 Link(Me).With(value)
             Else
-                Unlink(Me).From(value)
+                Unlink(Me).From(m_target)
             End If
         End Set
     End Property

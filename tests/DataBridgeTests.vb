@@ -35,18 +35,30 @@ Public Class DataBridgeTests
         Assert.Contains("<component name=""AccessDetails""", order)
         Assert.Contains("type=""Shop.OrderStatus, Shop""", order)
         Assert.DoesNotContain("<class", mapping(bridge, "Address"))
+
+        ' A composition of a class that is not loaded leaves no element open.
+        bridge.EntityClasses.Remove(bridge.EntityClasses.GetItem(GetType(Shop.Address)))
+        bridge.WriteMappings()
+        Assert.DoesNotContain("</many-to-one>", mapping(bridge, "Customer"))
     End Sub
 
     <Fact()> _
     Public Sub WriteSchemaWritesTheScript()
         Dim bridge As DataBridge = load(New PostgreSQL)
         bridge.WriteMappings()
-        writeSchema(bridge)
+        bridge.WriteSchema()
         Dim script As String = File.ReadAllText(Path.Combine(bridge.OutputDirectory, "Shop_PostgreSQL.sql"))
         For Each table As String In New String() {"Party", "Customer", "Order", "Order_Lines", "OrderLine", "Product", "Product_Categories", "Category", "Category_Products", "CardPayment", "CashPayment"}
             Assert.Contains("create table """ & table & """ (", script)
         Next
         Assert.DoesNotContain("create table ""Address""", script)
+
+        ' A mapped interface is mapped once, with its implementing classes.
+        bridge = load(New PostgreSQL)
+        bridge.EntityClasses.GetItem(GetType(Shop.IPayment)).TableMappingStrategy = EntityClass.MappingStrategy.TablePerSubClass
+        bridge.WriteMappings()
+        bridge.WriteSchema()
+        Assert.Contains("create table ""IPayment"" (", File.ReadAllText(Path.Combine(bridge.OutputDirectory, "Shop_PostgreSQL.sql")))
     End Sub
 
     ''' <summary>
@@ -146,21 +158,6 @@ Public Class DataBridgeTests
     Private Shared Function classProperty(ByVal bridge As DataBridge, ByVal type As Type, ByVal name As String) As ClassProperty
         Return bridge.EntityClasses.GetItem(type).Properties.Find(Function(p) p.Name = name)
     End Function
-
-    ''' <summary>
-    ''' xunit's own AssemblyResolve handler throws on the file path that Mono raises the event
-    ''' with; the program has no such handler, so it is set aside while the schema is written.
-    ''' </summary>
-    Private Shared Sub writeSchema(ByVal bridge As DataBridge)
-        Dim handlers As Reflection.FieldInfo = GetType(AppDomain).GetField("AssemblyResolve", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Dim saved As Object = handlers.GetValue(AppDomain.CurrentDomain)
-        handlers.SetValue(AppDomain.CurrentDomain, Nothing)
-        Try
-            bridge.WriteSchema()
-        Finally
-            handlers.SetValue(AppDomain.CurrentDomain, saved)
-        End Try
-    End Sub
 
     Private Shared Function style(ByVal row As IStylable) As Color
         Dim args As New StyleArgs

@@ -25,8 +25,10 @@ Namespace NH
 
           Trace.TraceInformation("Processing {0}...", cls.Template.EntityType.FullName)
           Dim ifWriter As New InterfaceWriter(cls, Nothing)
-          ifWriter.writeXml()
+          ifWriter.writeXml(outputFolder)
           writtenClasses.Add(cls)
+          ' A mapped interface's file holds its implementing classes too.
+          If cls.TableMappingStrategy <> EntityClass.MappingStrategy.Unmapped Then writtenClasses.AddRange(cls.SubClasses)
         End If
       Next
 
@@ -37,24 +39,25 @@ Namespace NH
 
         Trace.TraceInformation("Processing {0}...", list.Template.EntityType.FullName)
         Dim clsWriter As New ClassWriter(list, Nothing)
-        clsWriter.writeXml()
+        clsWriter.writeXml(outputFolder)
         writtenClasses.Add(list)
       Next
 
       For Each cls As EntityClass In classes
         If writtenClasses.Contains(cls) Then Continue For
 
-        ' Takes the first superclass that is not an interface. With an empty list it stays
-        ' Nothing, and writeXml treats the class as having no mapped superclass.
+        ' Takes the first superclass that is not an interface. With none it is Nothing, and
+        ' writeXml treats the class as having no mapped superclass.
         Dim superClass As EntityClass = Nothing
         For Each superClass In cls.SuperClasses
           If superClass.Template.EntityType.IsInterface = False Then
             Exit For
           End If
         Next
+        If superClass IsNot Nothing AndAlso superClass.Template.EntityType.IsInterface Then superClass = Nothing
         Trace.TraceInformation("Processing {0}...", cls.Template.EntityType.FullName)
         Dim clsWriter As New ClassWriter(cls, superClass)
-        clsWriter.writeXml()
+        clsWriter.writeXml(outputFolder)
       Next
     End Sub
 
@@ -110,13 +113,13 @@ Namespace NH
       xmlWriter.WriteAttributeString("xmlns", "urn:nhibernate-mapping-2.2")
     End Sub
 
-    Friend Sub writeXml()
+    Friend Sub writeXml(ByVal outputFolder As String)
       ' Entity lists get no file of their own.
       If m_class.IsEntityList Then
         Return
       End If
       ' One file per class, named after the template's full name, e.g. "Sales.Order.hbm.xml".
-      Dim fileName As String = Path.Combine(DataBridge.Instance.OutputDirectory, m_class.Template.FullName & ".hbm.xml")
+      Dim fileName As String = Path.Combine(outputFolder, m_class.Template.FullName & ".hbm.xml")
       Dim xmlWriter As New XmlTextWriter(fileName, Encoding.Default)
       xmlWriter.Formatting = Formatting.Indented
       Try
@@ -174,12 +177,13 @@ Namespace NH
 
 
     ''' <summary>
-    ''' Repeats a class element for every mapped interface in the model at the top of each file that
-    ''' asks for a header.
+    ''' Repeats a class element for every mapped value-object interface in the model at the top of
+    ''' each file that asks for a header. AssemblyWriter writes the other interfaces to files of
+    ''' their own, so repeating them would map them twice.
     ''' </summary>
     Protected Overridable Sub writeHeader(ByVal xmlWriter As XmlTextWriter)
       For Each cls As EntityClass In DataBridge.Instance.EntityClasses
-        Select Case cls.Template.EntityType.IsInterface
+        Select Case cls.Template.EntityType.IsInterface AndAlso cls.Template.IsValueObject
           Case False
             Continue For
           Case True

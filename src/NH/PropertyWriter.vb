@@ -127,6 +127,7 @@ Namespace NH
             Dim PrimaryKeyName As String = ""
             If propertyInnerClass Is Nothing Then
                 Trace.TraceWarning("Cannot find a matching class for [" & m_tProperty.FullName & "]")
+                xmlWriter.WriteEndElement()
                 Exit Sub
             End If
 

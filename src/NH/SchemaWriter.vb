@@ -16,7 +16,7 @@ Namespace NH
             Dim appDomain As AppDomain = AppDomain.CurrentDomain
             AddHandler appDomain.AssemblyResolve, AddressOf assemblyResolve_handler
 
-            Dim targetAssembly As System.Reflection.Assembly = appDomain.Load(m_assemblyFilePath)
+            Dim targetAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(m_assemblyFilePath)
 
             'Adds config properties
             Dim configurationProperties As New Dictionary(Of String, String)
@@ -38,6 +38,7 @@ Namespace NH
             Trace.TraceInformation("Generating schema...")
             'Export schema
             schema.Execute(True, False, False)
+            RemoveHandler appDomain.AssemblyResolve, AddressOf assemblyResolve_handler
         End Sub
 
         Private Function assemblyResolve_handler(ByVal sender As Object, ByVal args As System.ResolveEventArgs) As System.Reflection.Assembly

@@ -63,12 +63,11 @@ Namespace Domain.Assemblies
     Public Class AssemblyResolver
 
         ''' <summary>
-        ''' The assembly asked for by path or by name, loaded from its file in folder; Nothing when
-        ''' there is no such file.
+        ''' The assembly asked for by name, loaded from its file in folder; Nothing when there is no
+        ''' such file.
         ''' </summary>
         Public Function Resolve(ByVal sender As Object, ByVal args As ResolveEventArgs, ByVal folder As String) As Assembly
-            Dim file As String = args.Name
-            If Not IO.File.Exists(file) Then file = IO.Path.Combine(folder, New AssemblyName(args.Name).Name & ".dll")
+            Dim file As String = IO.Path.Combine(folder, New AssemblyName(args.Name).Name & ".dll")
             If Not IO.File.Exists(file) Then Return Nothing
             Return Assembly.LoadFrom(file)
         End Function

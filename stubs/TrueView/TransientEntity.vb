@@ -60,10 +60,10 @@ Namespace Domain
         End Sub
 
         ''' <summary>
-        ''' The property's backing field is cleared; the old target and target lose the source.
+        ''' The property's backing field is cleared when it holds target, and target loses the source.
         ''' </summary>
         Public Sub From(ByVal target As Object)
-            [With](Nothing)
+            If m_field.GetValue(m_source) Is target Then m_field.SetValue(m_source, Nothing)
             setPartner(target, Nothing)
         End Sub
 
