@@ -23,7 +23,7 @@ Namespace Domain
         End Function
 
         ''' <summary>
-        ''' Called from a property's setter: Unlink(Me).From(value).
+        ''' Called from a property's setter: Unlink(Me).From(oldValue).
         ''' </summary>
         Protected Function Unlink(ByVal source As Object) As Association
             Return New Association(source)
