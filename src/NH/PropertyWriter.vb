@@ -267,34 +267,34 @@ Namespace NH
             'Optimistic lock
             writeOptimisticLock(m_property, xmlWriter)
 
-            Dim lengthSteadyState As Boolean
+            Dim isString As Boolean
             Dim stringLen As Integer = Nothing
-            Dim strLength As String = ""
+            Dim typeName As String = ""
             Select Case True
                 Case m_propertyType.IsEnum
-                    strLength = getFullyQualifiedName(m_propertyType)
+                    typeName = getFullyQualifiedName(m_propertyType)
                 Case m_propertyType.IsGenericType
-                    strLength = m_propertyType.GetGenericArguments()(0).FullName
+                    typeName = m_propertyType.GetGenericArguments()(0).FullName
                 Case Else
-                    strLength = m_propertyType.FullName
+                    typeName = m_propertyType.FullName
             End Select
 
-            lengthSteadyState = Domain.Templates.TypeInspector.IsDerivedFrom(m_propertyType, GetType(String))
-            If lengthSteadyState Then
+            isString = Domain.Templates.TypeInspector.IsDerivedFrom(m_propertyType, GetType(String))
+            If isString Then
                 stringLen = m_tProperty.Attributes.Get(Of StringAttribute)().MaxLength
                 If stringLen > DataBridge.Instance.TargetDatabase.MaxVarCharSize Then
-                    strLength = "StringClob"
+                    typeName = "StringClob"
                 End If
             ElseIf m_propertyType.IsEnum Then
-                Dim enT As New EnumTemplate(m_propertyType)
-                For Each item As EnumItemTemplate In enT.EnumItems.Values
+                Dim enumTemplate As New EnumTemplate(m_propertyType)
+                For Each item As EnumItemTemplate In enumTemplate.EnumItems.Values
                     If item.Name.Length > stringLen Then stringLen = item.Name.Length
                 Next
                 stringLen *= 2
             End If
-            xmlWriter.WriteAttributeString("type", strLength)
+            xmlWriter.WriteAttributeString("type", typeName)
 
-            If lengthSteadyState Or m_propertyType.IsEnum Then
+            If isString Or m_propertyType.IsEnum Then
                 xmlWriter.WriteStartAttribute("length")
                 xmlWriter.WriteValue(stringLen.ToString)
                 xmlWriter.WriteEndAttribute()
@@ -349,7 +349,7 @@ Namespace NH
 
             Dim strategy As String = ""
             Select Case True
-                Case CType(tProperty.OuterClass, AbstractClassTemplate).EntityType.IsInterface
+                Case tProperty.OuterClass.EntityType.IsInterface
                     strategy = "property"
                 Case tProperty.BackingField Is Nothing
                     strategy = "property"
