@@ -16,8 +16,7 @@ Public Class Program
             Application.SetCompatibleTextRenderingDefault(False)
 
             ' Start application
-            Dim myDataBridge As DataBridge = DataBridge.Instance
-            MyApplication.ExplorableEntities.Add(myDataBridge)
+            MyApplication.ExplorableEntities.Add(DataBridge.Instance)
             Application.Run(MyApplication.Workbench)
 
         Catch ex As Exception

@@ -119,7 +119,6 @@ Public Class PropertyRelationship
         End If
 
         Dim r As Relationship
-        Dim p As PropertyTemplate = newTarget.Template
 
         'Validates if there is really a relationship between both classes of the properties
         If Not m_source.ParentClass.Template.HasRelationshipWith(newTarget.ParentClass.Template) Then
@@ -135,9 +134,7 @@ Public Class PropertyRelationship
         ' Select Case True runs the first case whose test holds. The checks match exact types,
         ' so a subclass or any other relationship leaves Type unchanged while the target is
         ' still accepted.
-        Dim relType As Boolean = True
-
-        Select Case relType
+        Select Case True
             Case r.GetType() Is GetType(OneToOne)
                 m_relationshipType = RelationshipType.OneToOne
             Case r.GetType() Is GetType(OneToMany)

@@ -18,7 +18,6 @@ Namespace NH
 
 
     Friend Sub writeXml(ByVal xmlWriter As XmlTextWriter)
-      xmlWriter = xmlWriter
       m_parentClass = m_property.ParentClass
       m_tEntityList = MyApplication.TemplateFactory.GetTemplate(m_tProperty.PropertyType)
       m_ManyToManyClass = DataBridge.Instance.EntityClasses.GetItem(m_tProperty.GetManyToManyClass.EntityType)
@@ -31,7 +30,6 @@ Namespace NH
       ' changes are not saved.
       Dim isInverse As Boolean = Not m_property.Relationship.Target Is m_property
       Dim columnName As String
-      Dim foreignKeyName As String
       Dim tableName As String
       Select Case isInverse
         Case True
@@ -79,7 +77,6 @@ Namespace NH
 
 
       columnName = m_parentClass.Template.Name & "_" & m_parentClass.PrimaryKey.Name
-      foreignKeyName = ""
 
       ' Start: <key>, column and foreign-key.
       xmlWriter.WriteStartElement("key")

@@ -22,7 +22,6 @@ Namespace NH
 
 
     Friend Sub writeXml(ByVal xmlWriter As XmlTextWriter)
-      xmlWriter = xmlWriter
       m_parentClass = m_property.ParentClass
       m_tEntityList = MyApplication.TemplateFactory.GetTemplate(m_tProperty.PropertyType)
       ' Without a Target, the list's inner class is the other side; otherwise it is the class
@@ -44,9 +43,7 @@ Namespace NH
     End Sub
 
     Private Sub writeList(ByVal xmlWriter As XmlTextWriter)
-      Dim type As Type = m_tProperty.PropertyType
       Dim columnName As String
-      Dim foreignKeyName As String
       Dim tableName As String
 
       xmlWriter.WriteStartElement("idbag")
@@ -81,7 +78,6 @@ Namespace NH
       xmlWriter.WriteEndElement()
 
       columnName = m_parentClass.Template.Name & "_" & m_parentClass.PrimaryKey.Name
-      foreignKeyName = ""
 
       ' Start: <key>, column and foreign-key.
       xmlWriter.WriteStartElement("key")

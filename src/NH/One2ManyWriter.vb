@@ -20,7 +20,6 @@ Namespace NH
 
 
     Friend Sub writeXml(ByVal xmlWriter As XmlTextWriter)
-      xmlWriter = xmlWriter
       m_parentClass = m_property.ParentClass
       m_tEntityList = MyApplication.TemplateFactory.GetTemplate(m_property.Template.PropertyType)
       m_innerClass = DataBridge.Instance.EntityClasses.GetItem(m_tEntityList.InnerClass.EntityType)
@@ -28,9 +27,6 @@ Namespace NH
     End Sub
 
     Private Sub writeList(ByVal xmlWriter As XmlTextWriter)
-      Dim type As Type = m_property.Template.PropertyType
-      Dim isDictionary As Boolean = Not (type.GetInterface("IDictionary") Is Nothing)
-
       xmlWriter.WriteStartElement("bag")
       If String.IsNullOrEmpty(m_tProperty.BackingFieldName) Then
         xmlWriter.WriteAttributeString("name", m_tProperty.Name)

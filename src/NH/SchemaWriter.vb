@@ -44,8 +44,7 @@ Namespace NH
         Private Function assemblyResolve_handler(ByVal sender As Object, ByVal args As System.ResolveEventArgs) As System.Reflection.Assembly
             ' getting full path of an assembly that cannot resolve
             Dim resolver As New AssemblyResolver
-            Dim asm As System.Reflection.Assembly = resolver.Resolve(sender, args, System.IO.Path.GetDirectoryName(m_assemblyFilePath))
-            Return asm
+            Return resolver.Resolve(sender, args, System.IO.Path.GetDirectoryName(m_assemblyFilePath))
         End Function
 
         Private Sub loadHbmFiles(ByVal classes As EntityClassList, ByVal hbmDirectory As String, ByVal nhConfig As NHibernate.Cfg.Configuration)
