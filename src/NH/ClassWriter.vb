@@ -33,14 +33,14 @@ Namespace NH
       Next
 
       ' Second pass: classes with subclasses are written as hierarchy roots, with no superclass.
-      For Each list As EntityClass In classes
-        If writtenClasses.Contains(list) Then Continue For
-        If list.SubClasses.Count = 0 Then Continue For
+      For Each cls As EntityClass In classes
+        If writtenClasses.Contains(cls) Then Continue For
+        If cls.SubClasses.Count = 0 Then Continue For
 
-        Trace.TraceInformation("Processing {0}...", list.Template.EntityType.FullName)
-        Dim clsWriter As New ClassWriter(list, Nothing)
+        Trace.TraceInformation("Processing {0}...", cls.Template.EntityType.FullName)
+        Dim clsWriter As New ClassWriter(cls, Nothing)
         clsWriter.writeXml(outputFolder)
-        writtenClasses.Add(list)
+        writtenClasses.Add(cls)
       Next
 
       For Each cls As EntityClass In classes

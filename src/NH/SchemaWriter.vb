@@ -48,10 +48,10 @@ Namespace NH
         End Function
 
         Private Sub loadHbmFiles(ByVal classes As EntityClassList, ByVal hbmDirectory As String, ByVal nhConfig As NHibernate.Cfg.Configuration)
-            For Each tInfo As EntityClass In classes.GetClassesInDependencyOrder
-                Console.WriteLine(tInfo.FullName)
+            For Each cls As EntityClass In classes.GetClassesInDependencyOrder
+                Console.WriteLine(cls.FullName)
 
-                Dim xmlFile As String = System.IO.Path.Combine(hbmDirectory, tInfo.Template.FullName & ".hbm.xml")
+                Dim xmlFile As String = System.IO.Path.Combine(hbmDirectory, cls.Template.FullName & ".hbm.xml")
 
                 'Load Hbm file
                 If System.IO.File.Exists(xmlFile) Then
