@@ -1,5 +1,4 @@
 Imports Dordania.TrueView.Domain
-Imports Dordania.TrueView.DataBridge.ConfigurationInfo
 
 ''' <summary>
 ''' Writes a database schema for the given classes into outputFolder for selectedDatabase.

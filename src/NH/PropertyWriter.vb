@@ -168,9 +168,9 @@ Namespace NH
             End Select
 
             If HasAnotherPropertyOfSameType() Then
-                Me.writeForeignKey(m_property.ParentClass.Name, m_propertyType.Name & "_" & m_property.Name, xmlWriter)
+                writeForeignKey(m_property.ParentClass.Name, m_propertyType.Name & "_" & m_property.Name, xmlWriter)
             Else
-                Me.writeForeignKey(m_property.ParentClass.Name, m_propertyType.Name, xmlWriter)
+                writeForeignKey(m_property.ParentClass.Name, m_propertyType.Name, xmlWriter)
             End If
 
             'Close many-to-one element
